@@ -78,7 +78,7 @@ Public Module GrDraw
     Public Sub DisplayDirection(ByVal x As Double, ByVal y As Double, ByVal directionX As Double, ByVal directionY As Double)
         ' The shaft is 1 drawing unit long and each barb 0.5 units, running from points 120
         ' degrees either side back to the tip. These lengths do not scale with zoom.
-        Dim ang = Math.Atan2(directionY - y, directionX - x)
+        Dim ang = Math.Atan2(directionX - x, directionY - y)
         Dim fp As Double() = New Double(2) {}
         Dim tp As Double() = New Double(2) {}
         fp(0) = x

@@ -55,12 +55,17 @@ Namespace Global.IntelliCAD.ApplicationServices.Core
         Public ReadOnly Property TemporaryVectors As New List(Of (FromPoint As Point3d, ToPoint As Point3d, Color As Integer))
 
         Public Function GetCurrentView() As ViewTableRecord
-            Return New ViewTableRecord With {.CenterPoint = _view.CenterPoint, .Width = _view.Width, .Height = _view.Height}
+            Return Copy(_view)
         End Function
 
         Public Sub SetCurrentView(view As ViewTableRecord)
-            _view = New ViewTableRecord With {.CenterPoint = view.CenterPoint, .Width = view.Width, .Height = view.Height}
+            _view = Copy(view)
         End Sub
+
+        ' The view is handed out and taken in as a copy, as the host does.
+        Private Shared Function Copy(view As ViewTableRecord) As ViewTableRecord
+            Return New ViewTableRecord With {.CenterPoint = view.CenterPoint, .Width = view.Width, .Height = view.Height}
+        End Function
     End Class
 
 End Namespace

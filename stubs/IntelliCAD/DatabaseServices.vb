@@ -10,7 +10,6 @@ Namespace Global.Teigha.DatabaseServices
     Public Enum OpenMode
         ForRead
         ForWrite
-        ForNotify
     End Enum
 
     Public Structure ObjectId

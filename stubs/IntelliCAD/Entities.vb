@@ -4,35 +4,22 @@ Imports Teigha.Geometry
 Namespace Global.Teigha.DatabaseServices
 
     Public Enum AttachmentPoint
-        TopLeft = 1
-        TopCenter = 2
-        TopRight = 3
-        MiddleLeft = 4
         MiddleCenter = 5
-        MiddleRight = 6
-        BottomLeft = 7
-        BottomCenter = 8
-        BottomRight = 9
     End Enum
 
     Public Enum SegmentType
         Line
         Arc
-        Coincident
         Point
-        Empty
     End Enum
 
     Public Enum Poly2dType
         SimplePoly
         FitCurvePoly
-        QuadSplinePoly
-        CubicSplinePoly
     End Enum
 
     Public Enum Poly3dType
         SimplePoly
-        QuadSplinePoly
         CubicSplinePoly
     End Enum
 
@@ -44,8 +31,6 @@ Namespace Global.Teigha.DatabaseServices
 
     Public Enum HatchPatternType
         UserDefined
-        PreDefined
-        CustomDefined
     End Enum
 
     Public Class Entity

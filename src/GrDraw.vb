@@ -31,7 +31,7 @@ Public Module GrDraw
             newView.Height = Math.Max(10, ucs.Height)
             IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(newView)
         Else
-            IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(curView.GetCurrentView())
+            IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(ucs)
         End If
 
         ' Marker sizes scale with the smaller view side, so the mark looks the same at any

@@ -16,7 +16,7 @@ Module Program
         Using t = db.TransactionManager.StartTransaction()
             Dim blocks As BlockTable = t.GetObject(db.BlockTableId, OpenMode.ForWrite)
             Dim model As BlockTableRecord = t.GetObject(blocks(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-            Dim well As New BlockTableRecord With {.Name = "WELL", .Comments = "NAME string" & vbCrLf & "DEPTH double"}
+            Dim well As New BlockTableRecord With {.Name = "WELL", .Comments = "Name string" & vbCrLf & "Depth double"}
             blocks.Add(well)
 
             Dim bulged As New Polyline()
@@ -28,7 +28,8 @@ Module Program
             wall.AppendSegment(New Point3d(0, 8, 0))
             Dim label As New DBText With {.Position = New Point3d(3, 4, 0), .TextString = "Main street"}
             Dim wellRef As New BlockReference(New Point3d(100, 200, 0), well.ObjectId)
-            For Each entity As Entity In {bulged, pipe, wall, New Arc(New Point3d(0, 0, 0), 2, 0, Math.PI / 2), label, wellRef}
+            Dim fitted As New Polyline2d(Poly2dType.FitCurvePoly, New Point3dCollection From {New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(4, 0, 0)}, 0, False, 0, 0, New DoubleCollection(3) From {1, -1, 0})
+            For Each entity As Entity In {bulged, pipe, wall, New Arc(New Point3d(0, 0, 0), 2, 0, Math.PI / 2), label, wellRef, fitted}
                 ids.Add(model.AppendEntity(entity))
             Next
             For Each attribute In {("NAME", "W1"), ("DEPTH", "deep")}
@@ -37,7 +38,7 @@ Module Program
             t.Commit()
         End Using
 
-        Dim toGeometry As New DwgToGeom() With {.ArcMaxVertices = 5}
+        Dim toGeometry As New DwgToGeom()
         Dim entities = ids.Select(Function(id) DirectCast(id.GetObject(OpenMode.ForRead), Entity)).ToList()
         Console.WriteLine("1. Entities to geometries:")
         For Each entity In entities.Where(Function(e) Not TypeOf e Is DBText)

@@ -151,6 +151,7 @@ Public Class DwgToGeom
             For Each lineSeg As Line In objColl
                 coords.Add(GetCoordinate(lineSeg.StartPoint))
                 coords.Add(GetCoordinate(lineSeg.EndPoint))
+                lineSeg.Dispose()
             Next
             objColl.Dispose()
         End If
@@ -180,9 +181,15 @@ Public Class DwgToGeom
         Else
             Dim objColl As DBObjectCollection = New DBObjectCollection()
             polyline2d.Explode(objColl)
-            For Each lineSeg As Line In objColl
+            ' A curve-fitted polyline explodes into arcs, so each piece is taken as a curve. An arc
+            ' runs counter-clockwise, so a clockwise piece comes reversed and is turned back.
+            Dim pieceStart As Point3d = polyline2d.StartPoint
+            For Each lineSeg As Curve In objColl
+                If lineSeg.EndPoint.DistanceTo(pieceStart) < lineSeg.StartPoint.DistanceTo(pieceStart) Then lineSeg.ReverseCurve()
                 coords.Add(GetCoordinate(lineSeg.StartPoint))
                 coords.Add(GetCoordinate(lineSeg.EndPoint))
+                pieceStart = lineSeg.EndPoint
+                lineSeg.Dispose()
             Next
             objColl.Dispose()
         End If
@@ -327,7 +334,8 @@ Public Class DwgToGeom
                 .Comment = DirectCast(tr.GetObject(gr.First.BlockTableRecord, mode), BlockTableRecord).Comments,
                 .BlockReferences = gr.ToList}).ToList
             For Each Group In groups
-                Dim mapTypeDefinitions As New Dictionary(Of String, String)
+                ' Tags are matched ignoring case, as the table's column lookup does.
+                Dim mapTypeDefinitions As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 ' CChar keeps only the first character of NewLine, so description lines must be
                 ' separated by a carriage return. The line feed left at the start of each
                 ' following line is whitespace, and the split below drops it.
@@ -341,7 +349,7 @@ Public Class DwgToGeom
                         Dim Key As String = m(0).Trim
                         Dim value As String = m(1).Trim.ToUpper
 
-                        ' Dictionary.Add throws on a tag listed twice in the description.
+                        ' Dictionary.Add throws on a tag listed twice in the description, in any case.
                         mapTypeDefinitions.Add(Key, value)  ' adding attribute tag and dataTypeName to the dictionary
                     End If
                 Next
@@ -410,26 +418,21 @@ Public Class DwgToGeom
 
                         Catch ex As Exception
 
-                            ' This fallback lookup uses the upper-cased tag, so it matches only
-                            ' description keys written in upper case.
                             If mapTypeDefinitions.TryGetValue(AttibuteTag.ToUpper, AttDataType) Then
-                                If AttDataType.ToUpper = "DateTime".ToUpper Then
-                                    Dim value As Object = Nothing
-                                    ' Dates are read day first, then month, then a four-digit
-                                    ' year. If parsing fails, the cell stays DBNull and no error
-                                    ' row is written.
-                                    If Date.TryParseExact(attValue, "d/M/yyyy", System.Globalization.CultureInfo.InvariantCulture,
+                                Dim value As Object = Nothing
+                                ' Dates are read day first, then month, then a four-digit
+                                ' year. If parsing fails, the value goes to the error table.
+                                If AttDataType.ToUpper = "DateTime".ToUpper AndAlso Date.TryParseExact(attValue, "d/M/yyyy", System.Globalization.CultureInfo.InvariantCulture,
                                             Globalization.DateTimeStyles.None, value) Then
-                                        dataRow(AttibuteTag) = value
-                                    End If
+                                    dataRow(AttibuteTag) = value
                                 ElseIf AttDataType.ToUpper = "Boolean".ToUpper Then
                                     ' Only the exact text "1" gives True. Any other text gives
                                     ' False instead of an error.
                                     dataRow(AttibuteTag) = attValue = "1"
                                 Else
-                                    ' For every other type, conversion errors go to the error
-                                    ' table with the block's insertion point. The data row still
-                                    ' gets added with this cell left empty.
+                                    ' For every other type, and for dates it cannot read, conversion
+                                    ' errors go to the error table with the block's insertion point.
+                                    ' The data row still gets added with this cell left empty.
                                     Dim dataTypeErrorRow As FeatureDataRow = errorTable.NewRow
                                     dataTypeErrorRow("AttributeTag") = AttibuteTag
                                     dataTypeErrorRow("AttributeDataType") = AttDataType
@@ -457,7 +460,7 @@ Public Class DwgToGeom
     End Function
     Public Property ArcApproximationTolerance() As Double = 0.05
 
-    Public Property ArcMaxVertices() As Integer = 2
+    Public Property ArcMaxVertices() As Integer = 100
 
     Private Function GetApproximatedCurveCoordinates(curve As CircularArc3d) As Coordinate()
         Dim center As Coordinate = GetCoordinate(curve.Center)
@@ -470,11 +473,13 @@ Public Class DwgToGeom
         ' For a non-Z normal, the arc is built from end to start and then reversed, so the points
         ' still run from the segment's start to its end.
         If curve.Normal = Vector3d.ZAxis Then
-            Dim arc As New Arc(curve.Center, curve.Radius, startAngle.RadValue, endAngle.RadValue)
-            resultCoordinates = GetApproximatedCurveCoordinates(arc)
+            Using arc As New Arc(curve.Center, curve.Radius, startAngle.RadValue, endAngle.RadValue)
+                resultCoordinates = GetApproximatedCurveCoordinates(arc)
+            End Using
         Else
-            Dim arc As Arc = New Arc(curve.Center, curve.Radius, endAngle.RadValue, startAngle.RadValue)
-            resultCoordinates = GetApproximatedCurveCoordinates(arc).Reverse.ToArray
+            Using arc As Arc = New Arc(curve.Center, curve.Radius, endAngle.RadValue, startAngle.RadValue)
+                resultCoordinates = GetApproximatedCurveCoordinates(arc).Reverse.ToArray
+            End Using
         End If
 
         ' The last point is dropped because the next polyline vertex, or the closing point,
@@ -512,10 +517,9 @@ Public Class DwgToGeom
 
         Dim coordList As List(Of Coordinate) = New List(Of Coordinate)()
         Dim numSegs As Integer
-        ' numSegs counts points, not segments. With ArcMaxVertices = 2 and the 0.635 rad step, a
-        ' quarter circle (1.571 / 0.635 = 2.47) gets only its two end points. A 1 rad arc gets
-        ' ceil(1.57) + 1 = 3 points, one more than the cap.
-        If (endAngle - arc.StartAngle) / angle > ArcMaxVertices Then
+        ' numSegs counts points, not segments, and ArcMaxVertices caps that count. With the
+        ' 0.635 rad step, a quarter circle (1.571 / 0.635 = 2.47) gets ceil(2.47) + 1 = 4 points.
+        If Math.Ceiling((endAngle - arc.StartAngle) / angle) + 1 > ArcMaxVertices Then
             numSegs = ArcMaxVertices
         Else
             numSegs = CInt(Math.Ceiling((endAngle - arc.StartAngle) / angle) + 1)

@@ -23,7 +23,7 @@ Public Class DwgToGeomTests
 
     <Fact>
     Public Sub GetGeometry_ConvertsTheEntitiesOfTheDrawing()
-        Dim converter As New DwgToGeom() With {.ArcMaxVertices = 100}
+        Dim converter As New DwgToGeom()
 
         Dim arc = converter.GetGeometry(HalfCircle(1))
         AssertAt(0, 0, arc.Coordinates.First())
@@ -52,6 +52,7 @@ Public Class DwgToGeomTests
         Dim quarter = converter.GetGeometry(Append(New Arc(New Point3d(0, 0, 0), 2, 0, Math.PI / 2)))
         AssertAt(2, 0, quarter.Coordinates.First())
         AssertAt(0, 2, quarter.Coordinates.Last())
+        Assert.True(quarter.Coordinates.Length > 2)
         Assert.All(quarter.Coordinates, Sub(c) Assert.Equal(2, Math.Sqrt(c.X ^ 2 + c.Y ^ 2), 9))
     End Sub
 
@@ -82,6 +83,10 @@ Public Class DwgToGeomTests
         Dim points As New Point3dCollection From {New Point3d(0, 0, 0), New Point3d(1, 1, 0), New Point3d(2, 0, 0)}
         Dim fitted = converter.GetGeometry(Append(New Polyline2d(Poly2dType.FitCurvePoly, points, 0, False, 0, 0, Nothing)))
         Assert.Equal({New Coordinate(0, 0), New Coordinate(1, 1), New Coordinate(1, 1), New Coordinate(2, 0)}, fitted.Coordinates)
+
+        Dim wave As New Point3dCollection From {New Point3d(0, 0, 0), New Point3d(2, 0, 0), New Point3d(4, 0, 0)}
+        Dim arcs = converter.GetGeometry(Append(New Polyline2d(Poly2dType.FitCurvePoly, wave, 0, False, 0, 0, New DoubleCollection(3) From {1, -1, 0})))
+        Assert.Equal({0.0, 2, 2, 4}, arcs.Coordinates.Select(Function(c) Math.Round(c.X, 9)))
     End Sub
 
     <Fact>
@@ -142,20 +147,22 @@ Public Class DwgToGeomTests
 
     <Fact>
     Public Sub BlocksToDataTables_ConvertsValuesAndListsThoseThatFail()
-        Dim well = AddBlock("BORE", String.Join(vbCrLf, "NAME string", "DEPTH double", "DRILLED datetime", "ACTIVE boolean"))
+        Dim well = AddBlock("BORE", String.Join(vbCrLf, "name string", "Depth double", "drilled datetime", "Active boolean"))
         Dim ids = {AppendReference(well, 1, 2, ("NAME", "B1"), ("DEPTH", ""), ("DRILLED", "25/12/2020"), ("ACTIVE", "1")).ObjectId,
-                   AppendReference(well, 3, 4, ("NAME", "B2"), ("DEPTH", "deep")).ObjectId}.ToList()
+                   AppendReference(well, 3, 4, ("NAME", "B2"), ("DEPTH", "deep"), ("DRILLED", "someday")).ObjectId}.ToList()
         Dim errors As FeatureDataTable = Nothing
 
         Dim table = New DwgToGeom().BlocksToDataTables(ids, errors).Single()
 
         Assert.Equal(DBNull.Value, table.Rows(0)("DEPTH"))
+        Assert.Equal(Of Object)("B1", table.Rows(0)("NAME"))
         Assert.Equal(New Date(2020, 12, 25), table.Rows(0)("DRILLED"))
         Assert.Equal(True, table.Rows(0)("ACTIVE"))
         Assert.Equal(DBNull.Value, table.Rows(1)("DEPTH"))
-        Dim failed = DirectCast(errors.Rows.Cast(Of DataRow).Single(), FeatureDataRow)
-        Assert.Equal({"DEPTH", "DOUBLE", "deep"}, failed.ItemArray)
-        AssertAt(3, 4, failed.Geometry.Coordinates(0))
+        Dim failed = errors.Rows.Cast(Of FeatureDataRow).ToArray()
+        Assert.Equal({"DEPTH", "DOUBLE", "deep"}, failed(0).ItemArray)
+        Assert.Equal({"DRILLED", "DATETIME", "someday"}, failed(1).ItemArray)
+        AssertAt(3, 4, failed(0).Geometry.Coordinates(0))
     End Sub
 
     <Fact>

@@ -42,6 +42,18 @@ Namespace Global.Teigha.DatabaseServices
 
     Public Class Curve
         Inherits Entity
+
+        Public Property StartPoint As Point3d
+        Public Property EndPoint As Point3d
+
+        ''' <summary>
+        ''' Runs the curve the other way; here that swaps its end points.
+        ''' </summary>
+        Public Sub ReverseCurve()
+            Dim oldStart = StartPoint
+            StartPoint = EndPoint
+            EndPoint = oldStart
+        End Sub
     End Class
 
     Public Class DBPoint
@@ -116,9 +128,6 @@ Namespace Global.Teigha.DatabaseServices
             Me.StartPoint = startPoint
             Me.EndPoint = endPoint
         End Sub
-
-        Public Property StartPoint As Point3d
-        Public Property EndPoint As Point3d
     End Class
 
     Public Class Circle
@@ -139,6 +148,8 @@ Namespace Global.Teigha.DatabaseServices
             Me.Radius = radius
             Me.StartAngle = startAngle
             Me.EndAngle = endAngle
+            Me.StartPoint = New Point3d(center.X + radius * Math.Cos(startAngle), center.Y + radius * Math.Sin(startAngle), center.Z)
+            Me.EndPoint = New Point3d(center.X + radius * Math.Cos(endAngle), center.Y + radius * Math.Sin(endAngle), center.Z)
         End Sub
 
         Public Property Center As Point3d
@@ -225,6 +236,7 @@ Namespace Global.Teigha.DatabaseServices
             _vertices = vertices.ToList()
             _vertices.ForEach(Sub(vertex) vertex.Owner = Me)
             Me.Closed = closed
+            StartPoint = _vertices.First().Position
         End Sub
 
         Public Property Closed As Boolean
@@ -234,13 +246,17 @@ Namespace Global.Teigha.DatabaseServices
         End Function
 
         ''' <summary>
-        ''' A Line for each pair of neighbouring vertices, the closing pair too when closed.
+        ''' A piece for each pair of neighbouring vertices, the closing pair too when closed.
         ''' </summary>
         Public Sub Explode(entitySet As DBObjectCollection)
             For i = 1 To If(Closed, _vertices.Count, _vertices.Count - 1)
-                entitySet.Add(New Line(_vertices(i - 1).Position, _vertices(i Mod _vertices.Count).Position))
+                entitySet.Add(Piece(i - 1, _vertices(i - 1).Position, _vertices(i Mod _vertices.Count).Position))
             Next
         End Sub
+
+        Protected Overridable Function Piece(index As Integer, startPoint As Point3d, endPoint As Point3d) As Curve
+            Return New Line(startPoint, endPoint)
+        End Function
     End Class
 
     Public Class Polyline2d
@@ -249,9 +265,27 @@ Namespace Global.Teigha.DatabaseServices
         Public Sub New(type As Poly2dType, vertices As Point3dCollection, elevation As Double, closed As Boolean, startWidth As Double, endWidth As Double, bulges As DoubleCollection)
             MyBase.New(vertices.Select(Function(p) New Vertex2d With {.Position = p}), closed)
             PolyType = type
+            _bulges = bulges
         End Sub
 
+        Private ReadOnly _bulges As DoubleCollection
+
         Public ReadOnly Property PolyType As Poly2dType
+
+        ''' <summary>
+        ''' A segment with a bulge explodes into an arc. Arcs run counter-clockwise here, so a
+        ''' clockwise one starts at the segment's end.
+        ''' </summary>
+        Protected Overrides Function Piece(index As Integer, startPoint As Point3d, endPoint As Point3d) As Curve
+            If _bulges Is Nothing OrElse _bulges(index) = 0 Then Return MyBase.Piece(index, startPoint, endPoint)
+            Dim segment As New Polyline With {.Elevation = startPoint.Z}
+            segment.AddVertexAt(0, New Point2d(startPoint.X, startPoint.Y), _bulges(index), 0, 0)
+            segment.AddVertexAt(1, New Point2d(endPoint.X, endPoint.Y), 0, 0, 0)
+            Dim arc = segment.GetArcSegmentAt(0)
+            Dim startAngle = Math.Atan2(startPoint.Y - arc.Center.Y, startPoint.X - arc.Center.X)
+            Dim endAngle = Math.Atan2(endPoint.Y - arc.Center.Y, endPoint.X - arc.Center.X)
+            Return If(_bulges(index) > 0, New Arc(arc.Center, arc.Radius, startAngle, endAngle), New Arc(arc.Center, arc.Radius, endAngle, startAngle))
+        End Function
     End Class
 
     Public Class Polyline3d

@@ -22,6 +22,10 @@ Namespace Global.Teigha.Geometry
         Public ReadOnly Property Y As Double
         Public ReadOnly Property Z As Double
 
+        Public Function DistanceTo(point As Point3d) As Double
+            Return Math.Sqrt((X - point.X) ^ 2 + (Y - point.Y) ^ 2 + (Z - point.Z) ^ 2)
+        End Function
+
         Public Function TransformBy(transform As Matrix3d) As Point3d
             Return New Point3d(X * transform.Scale.X + transform.Displacement.X, Y * transform.Scale.Y + transform.Displacement.Y, Z * transform.Scale.Z + transform.Displacement.Z)
         End Function

@@ -20,24 +20,24 @@ Public Module GrDraw
     Public Sub DisplayPosition(ByVal x As Double, ByVal y As Double)
         ' The point is tested against the current view. The bounds are strict, so a point on
         ' the edge counts as outside and triggers recentring.
-        Dim curView = IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor
-        Dim ucs = curView.GetCurrentView()
-        If Not (x < ucs.CenterPoint.X + ucs.Width / 2.0 And x > ucs.CenterPoint.X - ucs.Width / 2.0 And y < ucs.CenterPoint.Y + ucs.Height / 2.0 And y > ucs.CenterPoint.Y - ucs.Height / 2.0) Then
+        Dim editor = IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor
+        Dim view = editor.GetCurrentView()
+        If Not (x < view.CenterPoint.X + view.Width / 2.0 And x > view.CenterPoint.X - view.Width / 2.0 And y < view.CenterPoint.Y + view.Height / 2.0 And y > view.CenterPoint.Y - view.Height / 2.0) Then
             Dim newView = New Teigha.DatabaseServices.ViewTableRecord()
             newView.CenterPoint = New Teigha.Geometry.Point2d(x, y)
             ' The view is recentred on the point at its current size, with each side at least
             ' 10 units.
-            newView.Width = Math.Max(10, ucs.Width)
-            newView.Height = Math.Max(10, ucs.Height)
+            newView.Width = Math.Max(10, view.Width)
+            newView.Height = Math.Max(10, view.Height)
             IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(newView)
         Else
-            IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(ucs)
+            IntelliCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.SetCurrentView(view)
         End If
 
         ' Marker sizes scale with the smaller view side, so the mark looks the same at any
         ' zoom. With a 600 by 300 view, each arm runs from 30 to 5 units from the point, and
         ' the centre cross reaches 1.5 units each way.
-        Dim minOfWidthAndHeight As Double = Math.Min(ucs.Width, ucs.Height)
+        Dim minOfWidthAndHeight As Double = Math.Min(view.Width, view.Height)
         Dim fp As Double() = New Double(2) {x, y - (minOfWidthAndHeight / 10), 0.0}
         Dim tp As Double() = New Double(2) {x, y - (minOfWidthAndHeight / 60), 0.0}
         ' These are temporary vectors in colour 2 that the next regen removes. Nothing is
@@ -65,7 +65,7 @@ Public Module GrDraw
         acedGrDraw(fp, tp, 2, 0)
         IntelliCAD.ApplicationServices.Core.Application.UpdateScreen()
         ' The view record is still read above for the sizes, so it is disposed only here.
-        ucs.Dispose()
+        view.Dispose()
     End Sub
 
     ''' <summary>
@@ -97,9 +97,9 @@ Public Module GrDraw
     Private Function acedGrDraw(ByVal fromPoint As Double(), ByVal toPoint As Double(), ByVal color As Integer, ByVal hl As Integer) As Integer
         '版本选择
         If IntelliCAD.ApplicationServices.Core.Application.Version.Major >= 19 Then
-            acedGrDraw2013(fromPoint, toPoint, 2, 0)
+            acedGrDraw2013(fromPoint, toPoint, color, hl)
         Else
-            acedGrDraw2012(fromPoint, toPoint, 2, 0)
+            acedGrDraw2012(fromPoint, toPoint, color, hl)
         End If
     End Function
 

@@ -78,7 +78,7 @@ Public Class DwgToGeom
         Return New Feature(pt, attr)
     End Function
 
-    Public Function GetFeatureDataTable(bloclReference As BlockReference) As Boolean
+    Public Function GetFeatureDataTable(blockReference As BlockReference) As Boolean
         Return False
     End Function
     Public Function GetText(Text As DBText) As Feature
@@ -184,12 +184,12 @@ Public Class DwgToGeom
             ' A curve-fitted polyline explodes into arcs, so each piece is taken as a curve. An arc
             ' runs counter-clockwise, so a clockwise piece comes reversed and is turned back.
             Dim pieceStart As Point3d = polyline2d.StartPoint
-            For Each lineSeg As Curve In objColl
-                If lineSeg.EndPoint.DistanceTo(pieceStart) < lineSeg.StartPoint.DistanceTo(pieceStart) Then lineSeg.ReverseCurve()
-                coords.Add(GetCoordinate(lineSeg.StartPoint))
-                coords.Add(GetCoordinate(lineSeg.EndPoint))
-                pieceStart = lineSeg.EndPoint
-                lineSeg.Dispose()
+            For Each piece As Curve In objColl
+                If piece.EndPoint.DistanceTo(pieceStart) < piece.StartPoint.DistanceTo(pieceStart) Then piece.ReverseCurve()
+                coords.Add(GetCoordinate(piece.StartPoint))
+                coords.Add(GetCoordinate(piece.EndPoint))
+                pieceStart = piece.EndPoint
+                piece.Dispose()
             Next
             objColl.Dispose()
         End If
@@ -344,10 +344,10 @@ Public Class DwgToGeom
                     ' An empty separator array splits on whitespace. Only lines with exactly two
                     ' tokens count, so "HEIGHT double" maps tag HEIGHT to DOUBLE. Lines with any
                     ' other token count are ignored.
-                    Dim m() As String = line.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
-                    If m.Length = 2 Then
-                        Dim Key As String = m(0).Trim
-                        Dim value As String = m(1).Trim.ToUpper
+                    Dim tokens() As String = line.Split(New Char() {}, StringSplitOptions.RemoveEmptyEntries)
+                    If tokens.Length = 2 Then
+                        Dim Key As String = tokens(0).Trim
+                        Dim value As String = tokens(1).Trim.ToUpper
 
                         ' Dictionary.Add throws on a tag listed twice in the description, in any case.
                         mapTypeDefinitions.Add(Key, value)  ' adding attribute tag and dataTypeName to the dictionary
@@ -367,13 +367,13 @@ Public Class DwgToGeom
                 Dim dataTypeName As String = Nothing
                 Dim dataType As Type = Nothing
                 For Each item As KeyValuePair(Of String, String) In mapTypeDefinitions
-                    Dim AttibuteTag = item.Key
+                    Dim attributeTag = item.Key
                     If TypeMap.TryGetValue(item.Value, dataTypeName) Then
                         dataType = Type.GetType(dataTypeName)
-                        dt.Columns.Add(AttibuteTag, dataType)
+                        dt.Columns.Add(attributeTag, dataType)
 
                     Else
-                        Throw New Exception($"Block type: {Group.BlockName }{vbCrLf}Attribute: {AttibuteTag}{vbCrLf}Data Type [{item.Value}] is not supported or mispelled in description")
+                        Throw New Exception($"Block type: {Group.BlockName }{vbCrLf}Attribute: {attributeTag}{vbCrLf}Data Type [{item.Value}] is not supported or mispelled in description")
                     End If
                 Next
 
@@ -391,15 +391,15 @@ Public Class DwgToGeom
                     For Each attId As Object In blockRef.AttributeCollection
 
                         Dim attRef As AttributeReference = tr.GetObject(attId, mode)
-                        Dim AttibuteTag As String = attRef.Tag
+                        Dim attributeTag As String = attRef.Tag
                         Dim attValue As String = attRef.TextString
                         Dim AttDataType As String = Nothing
                         Try
 
                             ' Attributes whose tag has no described column are skipped.
-                            If dt.Columns(AttibuteTag) IsNot Nothing Then
+                            If dt.Columns(attributeTag) IsNot Nothing Then
 
-                                If mapTypeDefinitions.TryGetValue(AttibuteTag, AttDataType) Then
+                                If mapTypeDefinitions.TryGetValue(attributeTag, AttDataType) Then
 
                                     Dim value As Object = attValue
                                     ' For non-string columns, empty text becomes DBNull. Other
@@ -411,30 +411,30 @@ Public Class DwgToGeom
                                         End If
                                     End If
 
-                                    dataRow(AttibuteTag) = value
+                                    dataRow(attributeTag) = value
                                 End If
 
                             End If
 
                         Catch ex As Exception
 
-                            If mapTypeDefinitions.TryGetValue(AttibuteTag.ToUpper, AttDataType) Then
+                            If mapTypeDefinitions.TryGetValue(attributeTag.ToUpper, AttDataType) Then
                                 Dim value As Object = Nothing
                                 ' Dates are read day first, then month, then a four-digit
                                 ' year. If parsing fails, the value goes to the error table.
                                 If AttDataType.ToUpper = "DateTime".ToUpper AndAlso Date.TryParseExact(attValue, "d/M/yyyy", System.Globalization.CultureInfo.InvariantCulture,
                                             Globalization.DateTimeStyles.None, value) Then
-                                    dataRow(AttibuteTag) = value
+                                    dataRow(attributeTag) = value
                                 ElseIf AttDataType.ToUpper = "Boolean".ToUpper Then
                                     ' Only the exact text "1" gives True. Any other text gives
                                     ' False instead of an error.
-                                    dataRow(AttibuteTag) = attValue = "1"
+                                    dataRow(attributeTag) = attValue = "1"
                                 Else
                                     ' For every other type, and for dates it cannot read, conversion
                                     ' errors go to the error table with the block's insertion point.
                                     ' The data row still gets added with this cell left empty.
                                     Dim dataTypeErrorRow As FeatureDataRow = errorTable.NewRow
-                                    dataTypeErrorRow("AttributeTag") = AttibuteTag
+                                    dataTypeErrorRow("AttributeTag") = attributeTag
                                     dataTypeErrorRow("AttributeDataType") = AttDataType
                                     dataTypeErrorRow("AttributeValue") = attValue
                                     dataTypeErrorRow.Geometry = (New DwgToGeom()).GetGeometry(blockRef)

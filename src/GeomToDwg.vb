@@ -42,8 +42,7 @@ Public Class GeomToDwg
     ''' factory's precision model. The 2d overloads skip the NaN step.
     ''' </summary>
     Public Function GetPoint3d(ByVal coordinate As GeoAPI.Geometries.Coordinate) As Teigha.Geometry.Point3d
-        Dim point3d = New Teigha.Geometry.Point3d(Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.X)), Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.Y)), Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.Z)))
-        Return point3d
+        Return New Teigha.Geometry.Point3d(Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.X)), Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.Y)), Me.PrecisionModel.MakePrecise(Me.GetDefault(coordinate.Z)))
     End Function
 
     Public Function GetPoint3d(ByVal point As GeoAPI.Geometries.IPoint) As Teigha.Geometry.Point3d
@@ -59,8 +58,7 @@ Public Class GeomToDwg
     End Function
 
     Public Function GetPoint2d(ByVal coordinate As GeoAPI.Geometries.Coordinate) As Teigha.Geometry.Point2d
-        Dim point2d = New Teigha.Geometry.Point2d(Me.PrecisionModel.MakePrecise(coordinate.X), Me.PrecisionModel.MakePrecise(coordinate.Y))
-        Return point2d
+        Return New Teigha.Geometry.Point2d(Me.PrecisionModel.MakePrecise(coordinate.X), Me.PrecisionModel.MakePrecise(coordinate.Y))
     End Function
 
     Public Function GetPoint2d(ByVal point As GeoAPI.Geometries.IPoint) As Teigha.Geometry.Point2d
@@ -117,41 +115,39 @@ Public Class GeomToDwg
     End Function
 
     Public Function GetPolyline3d(ByVal lineString As GeoAPI.Geometries.ILineString) As Teigha.DatabaseServices.Polyline3d   '三维多段线
-        Dim m As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection()
+        Dim points As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection()
         For Each c In lineString.Coordinates
-            m.Add(Me.GetPoint3d(c))
+            points.Add(Me.GetPoint3d(c))
         Next
-        Return New Teigha.DatabaseServices.Polyline3d(Teigha.DatabaseServices.Poly3dType.SimplePoly, m, lineString.StartPoint.EqualsExact(lineString.EndPoint))
+        Return New Teigha.DatabaseServices.Polyline3d(Teigha.DatabaseServices.Poly3dType.SimplePoly, points, lineString.StartPoint.EqualsExact(lineString.EndPoint))
     End Function
 
     Public Function GetPolyline3d(ByVal linearRing As GeoAPI.Geometries.ILinearRing) As Teigha.DatabaseServices.Polyline3d
-        Dim m = New Teigha.Geometry.Point3dCollection()
+        Dim points = New Teigha.Geometry.Point3dCollection()
         For Each c In linearRing.Coordinates
-            m.Add(Me.GetPoint3d(c))
+            points.Add(Me.GetPoint3d(c))
         Next
 
         ' Every ring coordinate is added, including the repeated closing one, and the closed
         ' flag is always True.
-        Return New Teigha.DatabaseServices.Polyline3d(Teigha.DatabaseServices.Poly3dType.SimplePoly, m, True)
+        Return New Teigha.DatabaseServices.Polyline3d(Teigha.DatabaseServices.Poly3dType.SimplePoly, points, True)
     End Function
 
 
     Public Function GetPolyline2d(ByVal lineString As GeoAPI.Geometries.ILineString) As Teigha.DatabaseServices.Polyline2d   '二维多段线
-        Dim m As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection()
+        Dim points As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection()
         For Each c In lineString.Coordinates
-            m.Add(Me.GetPoint3d(c))
+            points.Add(Me.GetPoint3d(c))
         Next
-        Dim polyline = New Teigha.DatabaseServices.Polyline2d(Teigha.DatabaseServices.Poly2dType.SimplePoly, m, 0.0, lineString.StartPoint.EqualsExact(lineString.EndPoint), 0.0, 0.0, Nothing)
-        Return polyline
+        Return New Teigha.DatabaseServices.Polyline2d(Teigha.DatabaseServices.Poly2dType.SimplePoly, points, 0.0, lineString.StartPoint.EqualsExact(lineString.EndPoint), 0.0, 0.0, Nothing)
     End Function
 
     Public Function GetPolyline2d(ByVal linearRing As GeoAPI.Geometries.ILinearRing) As Teigha.DatabaseServices.Polyline2d
-        Dim m = New Teigha.Geometry.Point3dCollection()
+        Dim points = New Teigha.Geometry.Point3dCollection()
         For Each c In linearRing.Coordinates
-            m.Add(Me.GetPoint3d(c))
+            points.Add(Me.GetPoint3d(c))
         Next
-        Dim polyline = New Teigha.DatabaseServices.Polyline2d(Teigha.DatabaseServices.Poly2dType.SimplePoly, m, 0.0, True, 0.0, 0.0, Nothing)
-        Return polyline
+        Return New Teigha.DatabaseServices.Polyline2d(Teigha.DatabaseServices.Poly2dType.SimplePoly, points, 0.0, True, 0.0, 0.0, Nothing)
     End Function
 
     ''' <summary>
@@ -176,8 +172,7 @@ Public Class GeomToDwg
     End Function
 
     Private Function GetLoop(ByVal ring As GeoAPI.Geometries.ILinearRing) As Teigha.Geometry.Point2dCollection
-        Dim m As List(Of GeoAPI.Geometries.Coordinate) = ring.Coordinates.ToList()
-        Return New Teigha.Geometry.Point2dCollection(m.Select(Function(coord) New Teigha.Geometry.Point2d(coord.X, coord.Y)).ToArray())
+        Return New Teigha.Geometry.Point2dCollection(ring.Coordinates.Select(Function(coord) New Teigha.Geometry.Point2d(coord.X, coord.Y)).ToArray())
     End Function
 
     ''' <summary>

@@ -23,11 +23,11 @@ Public Class Labeler
         _blockid = GetBlockDefinition()
     End Sub
 
-    Public Sub New(blockcirleradious As Double)
+    Public Sub New(blockcircleradius As Double)
         ' The radius must be set before GetBlockDefinition runs, because the circle is built from
         ' it. If a block named BlockName already exists, it is reused and this radius has no
         ' effect.
-        _DefaultBlockCircleRadius = blockcirleradious
+        _DefaultBlockCircleRadius = blockcircleradius
         _blockid = GetBlockDefinition()
     End Sub
 
@@ -72,7 +72,6 @@ Public Class Labeler
     ''' unchanged.
     ''' </summary>
     Public Function TrySetBlock(objectid As ObjectId, Optional attributetag As String = "") As Boolean
-        Dim db As Database = Active.Database
         Dim res As Boolean = False
         Using t = Active.Database.TransactionManager.StartTransaction()
             Dim prxobj As DBObject = objectid.GetObject(OpenMode.ForRead)
@@ -117,7 +116,6 @@ Public Class Labeler
         ' Fails before any transaction starts, so nothing is written for a wrong id.
         If Not (containingblockid.ObjectClass = RXObject.GetClass(GetType(BlockTableRecord))) Then Throw New InvalidCastException("provided ObjectId should reference BlockTableRecord")
         Using t = Active.Database.TransactionManager.StartTransaction
-            Dim blockid = _blockid
             Dim container As BlockTableRecord = containingblockid.GetObject(OpenMode.ForWrite)
 
             ' Duplicates under CoordinateWithLabel's equality get a single marker.
@@ -128,7 +126,7 @@ Public Class Labeler
             Dim labelscale As Double = Me.ScaleDenominator / 1000.0
 
             For Each coord In labels
-                Dim blkref As New BlockReference(New Teigha.Geometry.Point3d(coord.X, coord.Y, 0), blockid) With {
+                Dim blkref As New BlockReference(New Teigha.Geometry.Point3d(coord.X, coord.Y, 0), _blockid) With {
                     .ScaleFactors = New Teigha.Geometry.Scale3d(labelscale)
                 }
                 container.AppendEntity(blkref)
@@ -136,7 +134,7 @@ Public Class Labeler
 
                 blkref.Layer = coord.Layer
 
-                For Each item As ObjectId In CType(blockid.GetObject(OpenMode.ForRead), BlockTableRecord)
+                For Each item As ObjectId In CType(_blockid.GetObject(OpenMode.ForRead), BlockTableRecord)
                     If item.ObjectClass.Name = "AcDbAttributeDefinition" Then
                         Dim attdef As AttributeDefinition = item.GetObject(OpenMode.ForRead)
 
